@@ -40,4 +40,50 @@ Public Module CIPConstants
     Public Const DEFAULT_PORT As Integer = 44818
     Public Const DEFAULT_RECEIVE_TIMEOUT As Integer = 10000
     Public Const DEFAULT_SEND_TIMEOUT As Integer = 5000
+
+    ''' <summary>
+    ''' Logix type name of a symbol or member type code: "DINT", or "UDT_<templateId>" for a structure.
+    ''' </summary>
+    Friend Function GetDataTypeName(typeCode As UInt16) As String
+        ' If this is a UDT structure, return UDT_<templateId>
+        ' Otherwise decode atomic type from the type code
+        If (typeCode And TYPE_STRUCT) <> 0 Then
+            ' UDT - return UDT_<templateId> (e.g., "UDT_1234")
+            Return $"UDT_{typeCode And &HFFF}"
+        Else
+            ' Atomic type - map SymbolType to Logix type name
+            Select Case typeCode And &HFF
+                Case &HC1                               ' BOOL
+                    Return "BOOL"
+                Case &HC2                               ' SINT
+                    Return "SINT"
+                Case &HC3                               ' INT
+                    Return "INT"
+                Case &HC4                               ' DINT
+                    Return "DINT"
+                Case &HC5                               ' LINT
+                    Return "LINT"
+                Case &HC6                               ' USINT
+                    Return "USINT"
+                Case &HC7                               ' UINT
+                    Return "UINT"
+                Case &HC8                               ' UDINT
+                    Return "UDINT"
+                Case &HC9                               ' ULINT
+                    Return "ULINT"
+                Case &HCA                               ' REAL
+                    Return "REAL"
+                Case &HCB                               ' LREAL
+                    Return "LREAL"
+                Case &HD3                               ' DWORD
+                    Return "DWORD"
+                Case &HDA                               ' STRING
+                    Return "STRING"
+                ' Codes that are not listed, including those of non-structure types, become
+                ' "Unknown", which the name and type filters then see as that text.
+                Case Else
+                    Return "Unknown"
+            End Select
+        End If
+    End Function
 End Module

@@ -685,46 +685,7 @@ Public Class LogixTag
     End Property
 
     Private Function GetLogixTypeName() As String
-        ' If this is a UDT structure, return UDT_<templateId>
-        ' Otherwise decode atomic type from SymbolType
-        If _symbol.IsStructure Then
-            ' UDT - return UDT_<templateId> (e.g., "UDT_1234")
-            Return $"UDT_{_symbol.TemplateInstanceId}"
-        Else
-            ' Atomic type - map SymbolType to Logix type name
-            Select Case _symbol.SymbolType And &HFF
-                Case &HC1                               ' BOOL
-                    Return "BOOL"
-                Case &HC2                               ' SINT
-                    Return "SINT"
-                Case &HC3                               ' INT
-                    Return "INT"
-                Case &HC4                               ' DINT
-                    Return "DINT"
-                Case &HC5                               ' LINT
-                    Return "LINT"
-                Case &HC6                               ' USINT
-                    Return "USINT"
-                Case &HC7                               ' UINT
-                    Return "UINT"
-                Case &HC8                               ' UDINT
-                    Return "UDINT"
-                Case &HC9                               ' ULINT
-                    Return "ULINT"
-                Case &HCA                               ' REAL
-                    Return "REAL"
-                Case &HCB                               ' LREAL
-                    Return "LREAL"
-                Case &HD3                               ' DWORD
-                    Return "DWORD"
-                Case &HDA                               ' STRING
-                    Return "STRING"
-                ' Codes that are not listed, including those of non-structure types, become
-                ' "Unknown", which the name and type filters then see as that text.
-                Case Else
-                    Return "Unknown"
-            End Select
-        End If
+        Return _symbol.DataTypeName
     End Function
 
     Public Overrides Function ToString() As String
