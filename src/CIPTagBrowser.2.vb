@@ -121,7 +121,7 @@ Public Class LogixDevice
         ' Explicitly set isStandalone = True for "Controller Tags as local" mode
         _isStandalone = If(isStandalone.HasValue, isStandalone.Value, False)
         ' 44818 is the standard EtherNet/IP TCP port.
-        _browser = New CIPTagBrowser(ipAddress, 44818, _isStandalone) ' Pass mode to browser
+        _browser = New CIPTagBrowser(ipAddress, 44818, _isStandalone, CByte(slot), sendTimeout, receiveTimeout) ' Pass mode, slot and timeouts to browser
         ' Every StatusUpdate message is stored as the last error, so LastError holds the
         ' newest status text from the browser, whether or not it reports a failure.
         AddHandler _browser.StatusUpdate, Sub(sender, e) _lastError = e.Message

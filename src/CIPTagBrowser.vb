@@ -13,6 +13,9 @@ Public Class CIPTagBrowser
     Private ReadOnly _ipAddress As String
     Private ReadOnly _port As Integer
     Private ReadOnly _isStandalone As Boolean
+    Private ReadOnly _slot As Byte
+    Private ReadOnly _sendTimeout As Integer
+    Private ReadOnly _receiveTimeout As Integer
 
     ' State
     Private _disposed As Boolean
@@ -74,10 +77,13 @@ Public Class CIPTagBrowser
     ''' <summary>
     ''' Create a new CIP Tag Browser instance
     ''' </summary>
-    Public Sub New(ipAddress As String, Optional port As Integer = 44818, Optional isStandalone As Boolean = False)
+    Public Sub New(ipAddress As String, Optional port As Integer = 44818, Optional isStandalone As Boolean = False, Optional slot As Byte = 0, Optional sendTimeout As Integer = DEFAULT_SEND_TIMEOUT, Optional receiveTimeout As Integer = DEFAULT_RECEIVE_TIMEOUT)
         _ipAddress = ipAddress
         _port = port
         _isStandalone = isStandalone
+        _slot = slot
+        _sendTimeout = sendTimeout
+        _receiveTimeout = receiveTimeout
     End Sub
 
     ''' <summary>
@@ -86,8 +92,8 @@ Public Class CIPTagBrowser
     Public Function Connect() As Boolean
         Try
             _client = New TcpClient()
-            _client.ReceiveTimeout = 10000
-            _client.SendTimeout = 5000
+            _client.ReceiveTimeout = _receiveTimeout
+            _client.SendTimeout = _sendTimeout
             _client.Connect(_ipAddress, _port)
             _stream = _client.GetStream()
 
@@ -1086,11 +1092,11 @@ Public Class CIPTagBrowser
                 wrapper.Add(&H0)    ' Pad to even
             End If
 
-            ' The route path is one word: port 1, link address 0.
+            ' The route path is one word: port 1 (backplane), link address = the controller's slot.
             wrapper.Add(&H1)                    ' Path size (route)
             wrapper.Add(&H0)                    ' Reserved
             wrapper.Add(&H1)                    ' Port
-            wrapper.Add(&H0)
+            wrapper.Add(_slot)
 
             ' Unconnected Data Item
             cpfData.AddRange(BitConverter.GetBytes(CType(178, UInt16)))
