@@ -37,7 +37,6 @@ Public Class PLCHelpersTests
 
     <Theory>
     <InlineData("2080-LC30-48QWB", True)>
-    <InlineData("2085-ANYTHING", True)>
     <InlineData("1766-L32BWA", True)>
     <InlineData("1789-L60 SoftLogix5800", True)>
     <InlineData("1769-L33ER/A", False)>

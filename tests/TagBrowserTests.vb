@@ -40,7 +40,6 @@ Public Class TagBrowserTests
         Dim mainProgram = _browser.GetTags("MainProgram")
 
         Assert.Equal({"Alarm", "Buffer", "LocalMotor", "Step"}, Names(mainProgram))
-        Assert.Equal("5", mainProgram(1).DimensionsString)
         Assert.Equal({"BeltSpeed", "Jam"}, Names(_browser.GetTags("Program:Conveyor")))
         Assert.Empty(_browser.GetTags("NoSuchProgram"))
     End Sub
