@@ -17,8 +17,8 @@ Public Module BuiltInTemplates
 
         ' 根据已知名称或结构大小识别模板
         ' === FBD Instructions (Standard) ===
-        ' FBD_TIMER: "TIMER", "FBD_TIMER"
-        ' FBD_COUNTER: "COUNTER", "FBD_COUNTER"  
+        ' TIMER: any other name containing "TIMER"; FBD_TIMER: "FBD_TIMER"
+        ' COUNTER: any other name containing "COUNTER"; FBD_COUNTER: "FBD_COUNTER"
         ' FBD_BOOLEAN_NOT: "FBD_BOOLEAN_NOT"
         ' FBD_BOOLEAN_AND: "FBD_BOOLEAN_AND"
         ' FBD_BOOLEAN_OR: "FBD_BOOLEAN_OR"
@@ -52,10 +52,11 @@ Public Module BuiltInTemplates
         ' STRING: "STRING"
         ' CONTROL: "CONTROL"
 
-        If upperName.Contains("TIMER") OrElse upperName = "FBD_TIMER" Then
-            ' FBD_TIMER - 12 bytes
+        If upperName.Contains("TIMER") AndAlso upperName <> "FBD_TIMER" Then
+            ' TIMER - 12 bytes
             template.TemplateName = If(String.IsNullOrEmpty(knownName), "TIMER", knownName)
-            ' Contains means any name with TIMER in it, such as "MY_TIMER", takes this branch.
+            ' Contains means any name with TIMER in it, such as "MY_TIMER", takes this branch;
+            ' only FBD_TIMER goes on to its own layout below.
             ' TemplateName keeps the caller's original spelling. PRE (offset 0), ACC (4) and
             ' the control DWORD CTL (8) give 4 + 4 + 4 = 12 bytes. EN, TT and DN all point at
             ' offset 8 because they live in that same DWORD, and no bit position is set for
@@ -70,11 +71,11 @@ Public Module BuiltInTemplates
             template.Members.Add(New TemplateMember With {.MemberName = "TT", .MemberType = &HC1, .Offset = 8})
             template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 8})
 
-        ElseIf upperName.Contains("COUNTER") OrElse upperName = "FBD_COUNTER" Then
-            ' FBD_COUNTER - 12 bytes
+        ElseIf upperName.Contains("COUNTER") AndAlso upperName <> "FBD_COUNTER" Then
+            ' COUNTER - 12 bytes
             template.TemplateName = If(String.IsNullOrEmpty(knownName), "COUNTER", knownName)
-            ' Any name containing COUNTER is matched. The shape is the same 12 bytes as TIMER:
-            ' PRE at 0, ACC at 4, and CU, CD, DN, OV and UN as flags in the DWORD at offset 8.
+            ' Any name containing COUNTER but FBD_COUNTER is matched. The shape is the same 12 bytes
+            ' as TIMER: PRE at 0, ACC at 4, and CU, CD, DN, OV and UN as flags in the DWORD at 8.
             template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = &HD3, .Offset = 8})
             template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = &HC4, .Offset = 0})
             template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = &HC4, .Offset = 4})

@@ -11,6 +11,16 @@ Public Class BuiltInTemplatesTests
     End Sub
 
     <Theory>
+    <InlineData("FBD_TIMER", "TimerEnable")>
+    <InlineData("fbd_counter", "CuEnable")>
+    Public Sub FbdNamesGetTheirOwnLayouts(name As String, member As String)
+        Dim template = GetBuiltInTemplate(7, name)
+
+        Assert.Equal(name.ToUpper(), template.TemplateName)
+        Assert.Contains(member, template.Members.Select(Function(m) m.MemberName))
+    End Sub
+
+    <Theory>
     <InlineData(12, 6, "TIMER", 6)>
     <InlineData(12, 8, "COUNTER", 8)>
     <InlineData(88, 2, "STRING", 2)>
