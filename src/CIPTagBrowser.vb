@@ -634,7 +634,8 @@ Public Class CIPTagBrowser
 
         ' Class segment for Symbol Object: 0x20 0x6B
         path.Add(&H20)
-        ' Without a program segment the path is 20 6B 25 00 lo hi: six bytes, or three words.
+        ' Without a program segment the path is 20 6B 25 00 lo hi: six bytes, or three words;
+        ' an instance above 65535 takes 20 6B 26 00 and four bytes: four words.
         path.Add(&H6B)
 
         ' Instance segment
@@ -644,10 +645,10 @@ Public Class CIPTagBrowser
             path.Add(&H0)
             path.AddRange(BitConverter.GetBytes(CType(startInstance And 65535, UInt16)))
         Else
-            ' Larger instance: 16-bit segment with the low 16 bits
-            path.Add(&H25)
+            ' Larger instance: 32-bit segment: 0x26 0x00 and four instance bytes
+            path.Add(&H26)
             path.Add(&H0)
-            path.AddRange(BitConverter.GetBytes(CType(startInstance And 65535, UInt16)))
+            path.AddRange(BitConverter.GetBytes(startInstance))
         End If
 
         ' Request path size in words

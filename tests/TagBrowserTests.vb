@@ -28,6 +28,7 @@ Public Class TagBrowserTests
 
     <Fact>
     Public Sub ControllerTagsComeAcrossPagesInNaturalOrder()
+        ' Their instance ids start at 65530 (devices.json), so later pages start past 65535.
         Assert.Equal({"Axis1", "BigCounter", "ConveyorTimer", "Count", "Flags", "Levels", "Map:Local", "Matrix", "Message", "Motor", "Motors",
                       "Program:Conveyor", "Program:MainProgram", "Running", "Speed", "Tag1", "Tag2", "Tag10", "Task:MainTask"},
                      Names(_browser.GetTags("Controller")))

@@ -240,6 +240,7 @@ Public Class PlcSimulator
     ''' </summary>
     Private Function ListSymbols(controller As SimController, path As RequestPath, request As Byte()) As Byte()
         Dim entries As List(Of SimTag)
+        Dim first = If(path.ProgramName Is Nothing, controller.FirstInstance, 1)
         If path.ProgramName Is Nothing Then
             ' Each program is listed at controller scope as "Program:<name>".
             entries = controller.Tags.Concat(controller.Programs.Select(Function(p) New SimTag With {.Name = "Program:" & p.Name, .Type = "0x1068"})).ToList()
@@ -255,8 +256,8 @@ Public Class PlcSimulator
         Next
 
         Dim data As New List(Of Byte)
-        For id = Math.Max(path.InstanceId, 1) To entries.Count
-            Dim tag = entries(id - 1)
+        For id = Math.Max(path.InstanceId, first) To first + entries.Count - 1
+            Dim tag = entries(id - first)
             Dim record As New List(Of Byte)(BitConverter.GetBytes(CUInt(id)))
             For Each attribute In attributes
                 Select Case attribute
@@ -367,6 +368,9 @@ Public Class PlcSimulator
                     Case &H25
                         InstanceId = BitConverter.ToUInt16(request, i + 2)
                         i += 4
+                    Case &H26
+                        InstanceId = CInt(BitConverter.ToUInt32(request, i + 2))
+                        i += 6
                     Case Else
                         i += 2
                 End Select

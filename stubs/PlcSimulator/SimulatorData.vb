@@ -31,6 +31,8 @@ Public Class SimDevice
 End Class
 
 Public Class SimController
+    ''' <summary>Instance id of the first controller-scope symbol; the others follow it in order.</summary>
+    Public Property FirstInstance As Integer = 1
     Public Property Tags As New List(Of SimTag)
     Public Property Programs As New List(Of SimProgram)
 End Class
