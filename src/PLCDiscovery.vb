@@ -441,9 +441,9 @@ Public Class PLCDiscovery
                 Return device
             End If
 
-            ' Seventy-five bytes cover every fixed field read below plus the name length byte at
+            ' Sixty-three bytes cover every fixed field read below, up to the name length byte at
             ' 62.
-            If response.Length < 75 Then
+            If response.Length < 63 Then
                 Return device
             End If
 

@@ -16,7 +16,7 @@ Public Class DiscoveryTests
     Public Sub BroadcastFindsEveryDeviceOnce()
         Dim devices = _discovery.ScanBroadcast(PlcSimulator.BROADCAST_ADDRESS)
 
-        Assert.Equal({"127.0.0.1", "127.0.0.2", "127.0.0.3"}, devices.Select(Function(d) d.IPAddress).Order())
+        Assert.Equal({"127.0.0.1", "127.0.0.2", "127.0.0.3", "127.0.0.5"}, devices.Select(Function(d) d.IPAddress).Order())
         Assert.Equal(devices, _discovered)
         Assert.Contains("Found PLC at 127.0.0.3: 2080-LC50-24QWB", _messages)
     End Sub
@@ -41,6 +41,8 @@ Public Class DiscoveryTests
 
         Assert.Equal(("1734-AENTR/B", 44818, 1US, 12US, 125US, "6.01", 1090519555UI, CByte(3)),
                      (adapter.ProductName, adapter.Port, adapter.VendorID, adapter.DeviceType, adapter.ProductCode, adapter.Revision, adapter.Serial, adapter.State))
+        ' A short name makes a reply shorter than 75 bytes.
+        Assert.Equal("1794-AENT", _discovery.ScanSingleIP("127.0.0.5").ProductName)
         Assert.Null(_discovery.ScanSingleIP(SILENT_ADDRESS))
     End Sub
 
