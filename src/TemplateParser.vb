@@ -88,7 +88,8 @@ Module TemplateParser
                             Dim c = data(j)
                             If c = 0 Then
                                 If j - i < 2 Then
-                                    ' Single terminating byte, no end offset recorded.
+                                    ' A single letter before the terminator is no name.
+                                    isValidName = False
                                 Else
                                     endOffset = j
                                 End If
@@ -120,6 +121,8 @@ Module TemplateParser
                                         End If
                                         Exit For
                                     End If
+                                    ' A candidate that fails the check is passed over.
+                                    Continue For
                                 End If
 
                                 dataOffset = i
