@@ -96,6 +96,7 @@ Public Class TagExpander
             }
 
             tags.Add(item)
+            Return
         End If
         AddUDTMembersExpanded(symbol.TemplateInstanceId, baseName, scope, 0, tags)
     End Sub
