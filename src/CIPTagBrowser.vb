@@ -90,6 +90,8 @@ Public Class CIPTagBrowser
     ''' Connect to the Rockwell controller and register session
     ''' </summary>
     Public Function Connect() As Boolean
+        ' A connection made before is closed, not left open behind the new one.
+        Disconnect()
         Try
             _client = New TcpClient()
             _client.ReceiveTimeout = _receiveTimeout
@@ -103,6 +105,7 @@ Public Class CIPTagBrowser
 
             If _sessionHandle = 0 Then
                 OnStatusUpdate("Failed to register session")
+                Disconnect()
                 Return False
             End If
 
@@ -111,6 +114,7 @@ Public Class CIPTagBrowser
 
         Catch ex As Exception
             OnStatusUpdate($"Connection error: {ex.Message}")
+            Disconnect()
             Return False
         End Try
     End Function
@@ -124,12 +128,13 @@ Public Class CIPTagBrowser
             If _sessionHandle <> 0 AndAlso _stream IsNot Nothing Then
                 UnregisterSession()
             End If
-
+        Catch
+            ' Ignore disconnect errors
+        Finally
+            ' The socket is closed even when the peer has dropped the connection.
             _stream?.Close()
             _client?.Close()
             _sessionHandle = 0
-        Catch
-            ' Ignore disconnect errors
         End Try
     End Sub
 

@@ -40,7 +40,7 @@ Public Class PLCDiscovery
         Try
             Using udpClient As New UdpClient()
                 udpClient.EnableBroadcast = True
-                udpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+                udpClient.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, True)
 
                 ' This is a 24-byte encapsulation header with command 0x63, the ListIdentity
                 ' request; every other field, including the length, is zero.
