@@ -77,7 +77,7 @@ Public Class CIPTagBrowser
     ''' <summary>
     ''' Create a new CIP Tag Browser instance
     ''' </summary>
-    Public Sub New(ipAddress As String, Optional port As Integer = 44818, Optional isStandalone As Boolean = False, Optional slot As Byte = 0, Optional sendTimeout As Integer = DEFAULT_SEND_TIMEOUT, Optional receiveTimeout As Integer = DEFAULT_RECEIVE_TIMEOUT)
+    Public Sub New(ipAddress As String, Optional port As Integer = DEFAULT_PORT, Optional isStandalone As Boolean = False, Optional slot As Byte = 0, Optional sendTimeout As Integer = DEFAULT_SEND_TIMEOUT, Optional receiveTimeout As Integer = DEFAULT_RECEIVE_TIMEOUT)
         _ipAddress = ipAddress
         _port = port
         _isStandalone = isStandalone
@@ -147,7 +147,7 @@ Public Class CIPTagBrowser
         ' flags 0), hence length 4.
         Dim request = New List(Of Byte)
 
-        request.AddRange(BitConverter.GetBytes(CType(101, UInt16)))  ' Command
+        request.AddRange(BitConverter.GetBytes(CMD_REGISTER_SESSION))  ' Command
         request.AddRange(BitConverter.GetBytes(CType(4, UInt16)))    ' Length
         request.AddRange(BitConverter.GetBytes(CType(0, UInt32)))    ' Session handle (0 for registration)
         request.AddRange(BitConverter.GetBytes(CType(0, UInt32)))    ' Status
@@ -177,7 +177,7 @@ Public Class CIPTagBrowser
     Private Sub UnregisterSession()
         Dim request = New List(Of Byte)
 
-        request.AddRange(BitConverter.GetBytes(CType(102, UInt16)))  ' Command
+        request.AddRange(BitConverter.GetBytes(CMD_UNREGISTER_SESSION))  ' Command
         request.AddRange(BitConverter.GetBytes(CType(0, UInt16)))    ' Length
         request.AddRange(BitConverter.GetBytes(_sessionHandle))      ' Session handle
         ' These 16 bytes fill status, sender context and options to complete the 24-byte header.
@@ -330,7 +330,7 @@ Public Class CIPTagBrowser
             Dim extStatusSize = response(43)
             Dim dataStart = 44 + (extStatusSize * 2)
 
-            If status <> &H0 AndAlso status <> &H6 Then
+            If status <> STATUS_SUCCESS AndAlso status <> STATUS_PARTIAL_TRANSFER Then
                 Exit Do
             End If
 
@@ -396,7 +396,7 @@ Public Class CIPTagBrowser
             nextInstance = CUInt(lastId + 1)
 
             ' The listing stops on any final status, or on a partial page that kept no tags.
-            If status <> &H6 OrElse parsedCount = 0 Then
+            If status <> STATUS_PARTIAL_TRANSFER OrElse parsedCount = 0 Then
                 Exit Do
             End If
 
@@ -479,7 +479,7 @@ Public Class CIPTagBrowser
 
             OnStatusUpdate($"Reply: 0x{replyService:X2}, Status: 0x{status:X2}, ExtSize: {extStatusSize}, DataStart: {dataStart}")
 
-            If status <> &H0 AndAlso status <> &H6 Then
+            If status <> STATUS_SUCCESS AndAlso status <> STATUS_PARTIAL_TRANSFER Then
                 OnStatusUpdate($"ERROR: CIP status 0x{status:X2}")
                 Exit Do
             End If
@@ -582,7 +582,7 @@ Public Class CIPTagBrowser
 
             ' The next page starts at lastId + 1, and lastId counts filtered "__" names too. Any
             ' status other than 0x06 means no further instances.
-            If status <> &H6 Then
+            If status <> STATUS_PARTIAL_TRANSFER Then
                 ' Transfer complete
                 OnStatusUpdate($"Transfer complete (status 0x{status:X2})")
                 Exit Do
@@ -614,7 +614,7 @@ Public Class CIPTagBrowser
         Dim request = New List(Of Byte)
 
         ' Service code: 0x55 = Get_Instance_Attribute_List
-        request.Add(&H55)
+        request.Add(SVC_GET_INSTANCE_ATTR_LIST)
 
         ' Build the path to Symbol Object class (0x6B)
         Dim path = New List(Of Byte)
@@ -641,7 +641,7 @@ Public Class CIPTagBrowser
         path.Add(&H20)
         ' Without a program segment the path is 20 6B 25 00 lo hi: six bytes, or three words;
         ' an instance above 65535 takes 20 6B 26 00 and four bytes: four words.
-        path.Add(&H6B)
+        path.Add(CLASS_SYMBOL)
 
         ' Instance segment
         If startInstance <= 65535 Then
@@ -714,7 +714,7 @@ Public Class CIPTagBrowser
             Dim templateName = If(Not String.IsNullOrEmpty(template.TemplateName), template.TemplateName, tagNameHint)
             ' The hint is used only when the template has no name. GetAllTemplates passes a tag
             ' name here, not a type name.
-            Dim builtIn = BuiltInTemplates.GetBuiltInTemplate(templateInstanceId, templateName, CInt(template.StructureSize), template.MemberCount, CUShort(template.TemplateHandle))
+            Dim builtIn = BuiltInTemplates.GetBuiltInTemplate(templateInstanceId, templateName, template.StructureSize, template.MemberCount, template.TemplateHandle)
 
             If builtIn IsNot Nothing Then
                 OnStatusUpdate($"Using built-in definition for {builtIn.TemplateName}")
@@ -806,14 +806,14 @@ Public Class CIPTagBrowser
         Dim request = New List(Of Byte)
 
         ' Service: Get_Attribute_All (0x01)
-        request.Add(&H1)
+        request.Add(SVC_GET_ATTRIBUTES_ALL)
 
         ' Path size: 3 words (0x03)
         request.Add(&H3)
 
         ' Class segment: 0x20 0x6C (Template object)
         request.Add(&H20)
-        request.Add(&H6C)
+        request.Add(CLASS_TEMPLATE)
 
         ' Instance segment: 0x25 0x00 xx xx (16-bit instance ID)
         request.Add(&H25)
@@ -829,7 +829,7 @@ Public Class CIPTagBrowser
         End If
 
         Dim status = response(42)
-        If status <> &H0 Then
+        If status <> STATUS_SUCCESS Then
             OnStatusUpdate($"GetTemplateAttributes: Error status 0x{status:X2} for template {templateInstanceId}")
             Return Nothing
         End If
@@ -911,10 +911,10 @@ Public Class CIPTagBrowser
             ' Build Read_Tag request for template object with byte offset
             ' Service: 0x4C (Read Tag)
             Dim request = New List(Of Byte)
-            request.Add(&H4C)  ' Read Tag service
+            request.Add(SVC_READ_TEMPLATE)  ' Read Tag service
             request.Add(&H3)   ' Path size: 3 words
             request.Add(&H20)  ' Class segment
-            request.Add(&H6C)  ' Template object (0x6C)
+            request.Add(CLASS_TEMPLATE)  ' Template object (0x6C)
             request.Add(&H25)  ' Instance segment
             request.Add(&H0)
             request.AddRange(BitConverter.GetBytes(template.TemplateInstanceId))  ' Instance ID
@@ -938,7 +938,7 @@ Public Class CIPTagBrowser
             Dim extStatusSize = response(43)
             Dim dataStart = 44 + (extStatusSize * 2)
 
-            If status <> &H0 AndAlso status <> &H6 Then
+            If status <> STATUS_SUCCESS AndAlso status <> STATUS_PARTIAL_TRANSFER Then
                 ' Extended status follows the general status
                 Dim extendedStatus As UInt16 = 0
                 ' Only the first extended status word is read, at byte 44.
@@ -988,8 +988,7 @@ Public Class CIPTagBrowser
             End If
 
             ' Skip extended status words, get actual data
-            Dim actualData = dataStart
-            Dim responseDataSize = response.Length - actualData
+            Dim responseDataSize = response.Length - dataStart
 
             ' lastChunkSize keeps the size requested for this reply, because chunkSize is
             ' recomputed below before the completion checks.
@@ -997,7 +996,7 @@ Public Class CIPTagBrowser
 
             If responseDataSize > 0 Then
                 Dim chunk = New Byte(responseDataSize - 1) {}
-                Array.Copy(response, actualData, chunk, 0, responseDataSize)
+                Array.Copy(response, dataStart, chunk, 0, responseDataSize)
                 memberData.AddRange(chunk)
                 ' The offset advances by the bytes actually received, not by chunkSize, so a short
                 ' reply is continued from where it ended.
@@ -1020,7 +1019,7 @@ Public Class CIPTagBrowser
             Dim currentSize = memberData.Count
 
             ' Status 6 = partial transfer
-            If status = &H6 Then
+            If status = STATUS_PARTIAL_TRANSFER Then
                 ' Status 0x06 always asks for the next chunk, even when DefinitionSize has already
                 ' been reached.
                 Continue Do
@@ -1079,10 +1078,10 @@ Public Class CIPTagBrowser
             ' Wrapped in Unconnected Send
             Dim wrapper = New List(Of Byte)
 
-            wrapper.Add(&H52)                   ' Unconnected Send service
+            wrapper.Add(SVC_UNCONNECTED_SEND)   ' Unconnected Send service
             wrapper.Add(&H2)                    ' Path size
             wrapper.Add(&H20)                   ' Class segment
-            wrapper.Add(&H6)                    ' Connection Manager
+            wrapper.Add(CLASS_CONN_MANAGER)     ' Connection Manager
             wrapper.Add(&H24)                   ' Instance segment
             wrapper.Add(&H1)
             ' The unconnected timeout is 2^tick ms times the tick count: 2^7 = 128 ms times 0xE9
@@ -1111,7 +1110,7 @@ Public Class CIPTagBrowser
         End If
 
         ' Encapsulation header
-        packet.AddRange(BitConverter.GetBytes(CType(111, UInt16)))           ' Command 0x6F = Send RR Data
+        packet.AddRange(BitConverter.GetBytes(CMD_SEND_RR_DATA))            ' Command 0x6F = Send RR Data
         ' Length counts only the CPF bytes after the 24-byte header. ReadResponse reads this same
         ' field back at offset 2.
         packet.AddRange(BitConverter.GetBytes(CType(cpfData.Count, UInt16))) ' Length
