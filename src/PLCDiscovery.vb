@@ -45,8 +45,8 @@ Public Class PLCDiscovery
                 ' This is a 24-byte encapsulation header with command 0x63, the ListIdentity
                 ' request; every other field, including the length, is zero.
                 Dim broadcastMessage As Byte() = New Byte(23) {}
-                broadcastMessage(0) = &H63
-                Dim broadcastEndpoint As New IPEndPoint(IPAddress.Parse(broadcastAddress), 44818)
+                broadcastMessage(0) = CMD_LIST_IDENTITY
+                Dim broadcastEndpoint As New IPEndPoint(IPAddress.Parse(broadcastAddress), DEFAULT_PORT)
 
                 udpClient.Send(broadcastMessage, broadcastMessage.Length, broadcastEndpoint)
                 udpClient.Client.ReceiveTimeout = ReceiveTimeout
@@ -117,8 +117,8 @@ Public Class PLCDiscovery
                         udpClient.Client.ReceiveTimeout = UnicastTimeout
 
                         Dim message As Byte() = New Byte(23) {}
-                        message(0) = &H63
-                        Dim endpoint As New IPEndPoint(currentIP, 44818)
+                        message(0) = CMD_LIST_IDENTITY
+                        Dim endpoint As New IPEndPoint(currentIP, DEFAULT_PORT)
 
                         udpClient.Send(message, message.Length, endpoint)
 
@@ -159,8 +159,8 @@ Public Class PLCDiscovery
                 udpClient.Client.ReceiveTimeout = UnicastTimeout
 
                 Dim message As Byte() = New Byte(23) {}
-                message(0) = &H63
-                Dim endpoint As New IPEndPoint(IPAddress.Parse(targetIP), 44818)
+                message(0) = CMD_LIST_IDENTITY
+                Dim endpoint As New IPEndPoint(IPAddress.Parse(targetIP), DEFAULT_PORT)
 
                 udpClient.Send(message, message.Length, endpoint)
 
@@ -196,7 +196,7 @@ Public Class PLCDiscovery
             Using client As New TcpClient()
                 client.ReceiveTimeout = 3000
                 client.SendTimeout = 3000
-                client.Connect(plcIP, 44818)
+                client.Connect(plcIP, DEFAULT_PORT)
 
                 Using stream As NetworkStream = client.GetStream()
                     ' Step 1: Register session
@@ -238,7 +238,7 @@ Public Class PLCDiscovery
         Dim data As New List(Of Byte)
 
         ' EtherNet/IP encapsulation header for RegisterSession
-        data.AddRange(BitConverter.GetBytes(CUShort(&H65))) ' Command: 0x65
+        data.AddRange(BitConverter.GetBytes(CMD_REGISTER_SESSION)) ' Command: 0x65
         data.AddRange(BitConverter.GetBytes(CUShort(4)))     ' Length
         data.AddRange(BitConverter.GetBytes(0UI))            ' Session handle
         data.AddRange(BitConverter.GetBytes(0UI))            ' Status
@@ -268,7 +268,7 @@ Public Class PLCDiscovery
     Private Sub UnregisterSession(stream As NetworkStream, sessionHandle As UInteger)
         Dim data As New List(Of Byte)
 
-        data.AddRange(BitConverter.GetBytes(CUShort(&H66))) ' Command: 0x66
+        data.AddRange(BitConverter.GetBytes(CMD_UNREGISTER_SESSION)) ' Command: 0x66
         data.AddRange(BitConverter.GetBytes(CUShort(0)))     ' Length
         data.AddRange(BitConverter.GetBytes(sessionHandle))  ' Session handle
         data.AddRange(New Byte(15) {})                       ' Status, sender context, options
@@ -285,7 +285,7 @@ Public Class PLCDiscovery
             Dim fullMessage As New List(Of Byte)
 
             ' EtherNet/IP encapsulation header for SendRRData
-            fullMessage.AddRange(BitConverter.GetBytes(CUShort(&H6F))) ' Command: SendRRData (0x6F)
+            fullMessage.AddRange(BitConverter.GetBytes(CMD_SEND_RR_DATA)) ' Command: SendRRData (0x6F)
             fullMessage.AddRange(BitConverter.GetBytes(CUShort(36)))  ' Length of data after the header
             fullMessage.AddRange(BitConverter.GetBytes(sessionHandle))
             fullMessage.AddRange(BitConverter.GetBytes(0UI))          ' Status
@@ -310,10 +310,10 @@ Public Class PLCDiscovery
             Dim messageData As New List(Of Byte)
 
             ' Service: Unconnected Send (0x52) to the Connection Manager
-            messageData.Add(&H52)  ' Service code
+            messageData.Add(SVC_UNCONNECTED_SEND)  ' Service code
             messageData.Add(2)     ' Path size (2 words = 4 bytes)
             messageData.Add(&H20)  ' Class segment (0x20)
-            messageData.Add(&H6)   ' Class ID: 6 (Connection Manager)
+            messageData.Add(CLASS_CONN_MANAGER)   ' Class ID: 6 (Connection Manager)
             messageData.Add(&H24)  ' Instance segment (0x24)
             messageData.Add(&H1)   ' Instance ID: 1
             ' A low nibble of 4 gives a 16 ms tick, and 0xB6 is 182 ticks, about 2.9 s for the
@@ -326,7 +326,7 @@ Public Class PLCDiscovery
             messageData.Add(0)     ' Embedded message size (high byte)
 
             ' Embedded request: Get_Attribute_All (0x01) on Identity Object, Instance 1
-            messageData.Add(&H1)   ' Service code
+            messageData.Add(SVC_GET_ATTRIBUTES_ALL)   ' Service code
             messageData.Add(2)     ' Path size (2 words = 4 bytes)
             messageData.Add(&H20)  ' Class segment (0x20)
             messageData.Add(&H1)   ' Class ID: 1 (Identity Object)
@@ -375,7 +375,7 @@ Public Class PLCDiscovery
             ' Bytes 0-23: Encapsulation header
             ' Bytes 24-39: Command Specific Data (CPF items)
             ' Bytes 40+: CIP Response (reply service, general status, data)
-            If totalBytesRead >= 44 AndAlso response(42) = 0 Then
+            If totalBytesRead >= 44 AndAlso response(42) = STATUS_SUCCESS Then
                 Dim dataOffset As Integer = 44 ' General status at byte 42, data starts at 44
 
                 ' Identity object response format (Get_Attribute_All):
@@ -412,7 +412,7 @@ Public Class PLCDiscovery
                         Dim nameLength As Byte = response(dataOffset)
                         dataOffset += 1
                         If nameLength > 0 AndAlso totalBytesRead >= dataOffset + nameLength Then
-                            moduleInfo.ProductName = Encoding.ASCII.GetString(response, CInt(dataOffset), nameLength).Trim()
+                            moduleInfo.ProductName = Encoding.ASCII.GetString(response, dataOffset, nameLength).Trim()
                         End If
                     End If
                 End If
@@ -437,7 +437,7 @@ Public Class PLCDiscovery
             Dim command As UShort = BitConverter.ToUInt16(response, 0)
             Dim dataLength As UShort = BitConverter.ToUInt16(response, 2)
 
-            If command <> &H63 OrElse dataLength = 0 Then
+            If command <> CMD_LIST_IDENTITY OrElse dataLength = 0 Then
                 Return device
             End If
 
