@@ -53,31 +53,31 @@ Public Module CIPConstants
         Else
             ' Atomic type - map SymbolType to Logix type name
             Select Case typeCode And &HFF
-                Case &HC1                               ' BOOL
+                Case TYPE_BOOL
                     Return "BOOL"
-                Case &HC2                               ' SINT
+                Case TYPE_SINT
                     Return "SINT"
-                Case &HC3                               ' INT
+                Case TYPE_INT
                     Return "INT"
-                Case &HC4                               ' DINT
+                Case TYPE_DINT
                     Return "DINT"
-                Case &HC5                               ' LINT
+                Case TYPE_LINT
                     Return "LINT"
-                Case &HC6                               ' USINT
+                Case TYPE_USINT
                     Return "USINT"
-                Case &HC7                               ' UINT
+                Case TYPE_UINT
                     Return "UINT"
-                Case &HC8                               ' UDINT
+                Case TYPE_UDINT
                     Return "UDINT"
-                Case &HC9                               ' ULINT
+                Case TYPE_ULINT
                     Return "ULINT"
-                Case &HCA                               ' REAL
+                Case TYPE_REAL
                     Return "REAL"
-                Case &HCB                               ' LREAL
+                Case TYPE_LREAL
                     Return "LREAL"
-                Case &HD3                               ' DWORD
+                Case TYPE_DWORD
                     Return "DWORD"
-                Case &HDA                               ' STRING
+                Case TYPE_STRING
                     Return "STRING"
                 ' Codes that are not listed, including those of non-structure types, become
                 ' "Unknown", which the name and type filters then see as that text.

@@ -101,7 +101,7 @@ Public Class LogixDevice
     ''' <param name="sendTimeout">TCP send timeout in milliseconds (default 5000).</param>
     ''' <param name="receiveTimeout">TCP receive timeout in milliseconds (default 10000).</param>
     ''' <param name="isStandalone">True for Micro800/MicroLogix (no program scoping). Defaults to False if not specified.</param>
-    Public Sub New(connectionString As String, Optional sendTimeout As Integer = 5000, Optional receiveTimeout As Integer = 10000, Optional isStandalone As Boolean? = Nothing)
+    Public Sub New(connectionString As String, Optional sendTimeout As Integer = DEFAULT_SEND_TIMEOUT, Optional receiveTimeout As Integer = DEFAULT_RECEIVE_TIMEOUT, Optional isStandalone As Boolean? = Nothing)
         ' Parse "IP,Slot" format
         Dim ipAddress As String = connectionString
         Dim slot As Integer = 0
@@ -121,7 +121,7 @@ Public Class LogixDevice
         ' Explicitly set isStandalone = True for "Controller Tags as local" mode
         _isStandalone = If(isStandalone.HasValue, isStandalone.Value, False)
         ' 44818 is the standard EtherNet/IP TCP port.
-        _browser = New CIPTagBrowser(ipAddress, 44818, _isStandalone, CByte(slot), sendTimeout, receiveTimeout) ' Pass mode, slot and timeouts to browser
+        _browser = New CIPTagBrowser(ipAddress, DEFAULT_PORT, _isStandalone, CByte(slot), sendTimeout, receiveTimeout) ' Pass mode, slot and timeouts to browser
         ' Every StatusUpdate message is stored as the last error, so LastError holds the
         ' newest status text from the browser, whether or not it reports a failure.
         AddHandler _browser.StatusUpdate, Sub(sender, e) _lastError = e.Message
@@ -352,8 +352,7 @@ Public Class LogixProgram
             If Not String.IsNullOrEmpty(typeFilter) AndAlso Not tag.LogixType.ToUpper().Contains(typeFilter.ToUpper()) Then Continue For
             result.Add(tag)
         Next
-        Dim sorter = LogixTagNaturalSortComparer.Instance
-        result.Sort(CType(sorter, IComparer(Of LogixTag)))
+        result.Sort(LogixTagNaturalSortComparer.Instance)
         ' result is a new list, so sorting and filtering never change the cached _tags.
         Return result.AsReadOnly()
     End Function
@@ -366,8 +365,7 @@ Public Class LogixProgram
         If Not _tagsLoaded Then LoadTags()
         ' Sorted into a copy, so the returned collection does not wrap _tags.
         Dim result As List(Of LogixTag) = _tags.ToList()
-        Dim sorter = LogixTagNaturalSortComparer.Instance
-        result.Sort(CType(sorter, IComparer(Of LogixTag)))
+        result.Sort(LogixTagNaturalSortComparer.Instance)
         Return result.AsReadOnly()
     End Function
 
@@ -591,7 +589,7 @@ Public Class LogixTag
                 ' The mask keeps only the low byte, so higher bits of SymbolType do not affect
                 ' the match. For a structure LogixType is "UDT_<id>", so on that path only the
                 ' type-code test can match.
-                Return (_symbol.SymbolType And &HFF) = &HDA OrElse LogixType.ToUpper().Contains("STRING")
+                Return (_symbol.SymbolType And &HFF) = TYPE_STRING OrElse LogixType.ToUpper().Contains("STRING")
             End If
         End Get
     End Property

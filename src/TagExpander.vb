@@ -51,7 +51,7 @@ Public Class TagExpander
         ' but actual elements are individual bits / 32-bit words respectively.
         ' Multiply the outermost dimension(s) by 32.
         Dim baseType = CType(symbol.SymbolType And &HFF, UInt16)
-        If baseType = &HC1 OrElse baseType = &HD3 Then ' BOOL or DWORD
+        If baseType = TYPE_BOOL OrElse baseType = TYPE_DWORD Then
             dim1 = dim1 * 32
             If symbol.ArrayDimension2 > 0 Then dim2 = dim2 * 32
             If symbol.ArrayDimension3 > 0 Then dim3 = dim3 * 32
