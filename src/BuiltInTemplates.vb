@@ -15,7 +15,7 @@ Public Module BuiltInTemplates
         ' and "Timer" reach the same branch.
         Dim upperName As String = If(Not String.IsNullOrEmpty(knownName), knownName.ToUpper(), "")
 
-        ' 根据已知名称或结构大小识别模板
+        ' Identify the template by its known name or by its structure size
         ' === FBD Instructions (Standard) ===
         ' TIMER: any other name containing "TIMER"; FBD_TIMER: "FBD_TIMER"
         ' COUNTER: any other name containing "COUNTER"; FBD_COUNTER: "FBD_COUNTER"
@@ -62,28 +62,26 @@ Public Module BuiltInTemplates
             ' offset 8 because they live in that same DWORD, and no bit position is set for
             ' them here. List order is not offset order: CTL is added first although it is
             ' last in memory.
-            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = &HD3, .Offset = 8})
-            ' &HC4 is the CIP DINT code (4 bytes). The other codes used in this function are
-            ' &HC1 BOOL, &HC2 SINT, &HCA REAL and &HD3 DWORD.
-            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = &HC4, .Offset = 4})
-            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "TT", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = TYPE_DWORD, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = TYPE_DINT, .Offset = 4})
+            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "TT", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 8})
 
         ElseIf upperName.Contains("COUNTER") AndAlso upperName <> "FBD_COUNTER" Then
             ' COUNTER - 12 bytes
             template.TemplateName = If(String.IsNullOrEmpty(knownName), "COUNTER", knownName)
             ' Any name containing COUNTER but FBD_COUNTER is matched. The shape is the same 12 bytes
             ' as TIMER: PRE at 0, ACC at 4, and CU, CD, DN, OV and UN as flags in the DWORD at 8.
-            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = &HD3, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = &HC4, .Offset = 4})
-            template.Members.Add(New TemplateMember With {.MemberName = "CU", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "CD", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "OV", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "UN", .MemberType = &HC1, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = TYPE_DWORD, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = TYPE_DINT, .Offset = 4})
+            template.Members.Add(New TemplateMember With {.MemberName = "CU", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CD", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "OV", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "UN", .MemberType = TYPE_BOOL, .Offset = 8})
 
         ElseIf upperName = "CONTROL" Then
             ' CONTROL structure - Standard 12 bytes
@@ -91,17 +89,17 @@ Public Module BuiltInTemplates
             ' CONTROL is matched by exact name only. LEN and POS take the first two DINTs (0
             ' and 4). The eight status flags share the control DWORD at offset 8, for 12 bytes
             ' in all.
-            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = &HD3, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "LEN", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "POS", .MemberType = &HC4, .Offset = 4})
-            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "EU", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "EM", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "ER", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "UL", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "IN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "FD", .MemberType = &HC1, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = TYPE_DWORD, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "LEN", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "POS", .MemberType = TYPE_DINT, .Offset = 4})
+            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "EU", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "EM", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "ER", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "UL", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "IN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "FD", .MemberType = TYPE_BOOL, .Offset = 8})
 
 
         ElseIf upperName = "FBD_TIMER" Then
@@ -110,19 +108,19 @@ Public Module BuiltInTemplates
             ' All BOOL inputs, outputs and status flags are given offset 0, so they share one
             ' position and nothing here tells their bits apart. Only PRE, ACC and Status get
             ' distinct offsets: 0, 4 and 8.
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "TimerEnable", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Reset", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "TT", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = &HC4, .Offset = 4})
-            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = &HC4, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "TimerEnable", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Reset", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "TT", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = TYPE_DINT, .Offset = 4})
+            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = TYPE_DINT, .Offset = 8})
             ' Status flags
-            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "PresetInv", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "PresetInv", .MemberType = TYPE_BOOL, .Offset = 0})
 
 
         ElseIf upperName = "FBD_COUNTER" Then
@@ -130,18 +128,18 @@ Public Module BuiltInTemplates
             template.TemplateName = "FBD_COUNTER"
             ' As with FBD_TIMER, the BOOL inputs and outputs sit at offset 0 with no bit
             ' position set. PRE, ACC and the CU..UN flag block get offsets 0, 4 and 8.
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "CuEnable", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "CdEnable", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Reset", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = &HC4, .Offset = 4})
-            template.Members.Add(New TemplateMember With {.MemberName = "CU", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "CD", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "OV", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "UN", .MemberType = &HC1, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "CuEnable", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "CdEnable", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Reset", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = TYPE_DINT, .Offset = 4})
+            template.Members.Add(New TemplateMember With {.MemberName = "CU", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CD", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "OV", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "UN", .MemberType = TYPE_BOOL, .Offset = 8})
 
 
         ElseIf upperName = "FBD_BOOLEAN_NOT" Then
@@ -149,10 +147,10 @@ Public Module BuiltInTemplates
             ' NOT is UnarySystem: only In -> Out
             template.TemplateName = "FBD_BOOLEAN_NOT"
             ' All four BOOLs sit at offset 0, inside the single DWORD noted above.
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = TYPE_BOOL, .Offset = 0})
 
 
         ElseIf upperName = "FBD_BOOLEAN_AND" OrElse upperName = "FBD_BOOLEAN_OR" OrElse upperName = "FBD_BOOLEAN_XOR" Then
@@ -161,32 +159,32 @@ Public Module BuiltInTemplates
             ' AND, OR and XOR share one layout: EnableIn, In1 to In8, EnableOut and Out.
             ' TemplateName keeps the name as passed in, so callers can still tell the three
             ' apart.
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In1", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In2", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In3", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In4", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In5", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In6", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In7", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In8", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In1", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In2", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In3", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In4", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In5", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In6", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In7", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In8", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = TYPE_BOOL, .Offset = 0})
 
 
         ElseIf upperName = "FBD_ONESHOT" Then
             ' FBD_ONESHOT structure - Standard 12 bytes
             template.TemplateName = "FBD_ONESHOT"
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "OutputPulse", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "OutputPulse", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "CONNECTION_STATUS" Then
             ' CONNECTION_STATUS structure - Standard 8 bytes
             template.TemplateName = "CONNECTION_STATUS"
-            template.Members.Add(New TemplateMember With {.MemberName = "RunMode", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ConnectionFaulted", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "RunMode", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ConnectionFaulted", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "HL_LIMIT" OrElse upperName = "HIGHLOWLIMIT" OrElse upperName = "HIGH_LOW_LIMIT" Then
             ' HL_LIMIT (High Low Limit) structure
@@ -195,147 +193,147 @@ Public Module BuiltInTemplates
             template.TemplateName = knownName
             ' TemplateName keeps whichever of the three accepted spellings was passed in. In,
             ' HighLimit, LowLimit and Out are REAL; SelectLimit and Status are DINT.
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = &HCA, .Offset = 0}) ' REAL
-            template.Members.Add(New TemplateMember With {.MemberName = "HighLimit", .MemberType = &HCA, .Offset = 0}) ' REAL
-            template.Members.Add(New TemplateMember With {.MemberName = "LowLimit", .MemberType = &HCA, .Offset = 0}) ' REAL
-            template.Members.Add(New TemplateMember With {.MemberName = "SelectLimit", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = &HCA, .Offset = 0}) ' REAL
-            template.Members.Add(New TemplateMember With {.MemberName = "HighAlarm", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "LowAlarm", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "LimitsInv", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "SelectLimitInv", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "HighLimit", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "LowLimit", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "SelectLimit", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "HighAlarm", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "LowAlarm", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "LimitsInv", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "SelectLimitInv", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "CAM_PROFILE" Then
             ' CAM_PROFILE structure - Standard 4 bytes
             template.TemplateName = "CAM_PROFILE"
             ' This one DINT makes up the whole 4-byte size noted above.
-            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = &HC4, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = TYPE_DINT, .Offset = 0})
 
 
         ElseIf upperName = "SCALE" Then
             ' SCALE structure
             template.TemplateName = "SCALE"
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = &HCA, .Offset = 0}) ' REAL
-            template.Members.Add(New TemplateMember With {.MemberName = "InRawMax", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InRawMin", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InEUMax", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InEUMin", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Limiting", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "MaxAlarm", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "MinAlarm", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InRawRangeInv", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InRawMax", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InRawMin", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InEUMax", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InEUMin", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Limiting", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "MaxAlarm", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "MinAlarm", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InRawRangeInv", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "SELECT" Then
             ' SELECT structure
             template.TemplateName = "SELECT"
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In1", .MemberType = &HCA, .Offset = 0}) ' REAL
-            template.Members.Add(New TemplateMember With {.MemberName = "In2", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "SelectorIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = &HCA, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In1", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In2", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "SelectorIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = TYPE_REAL, .Offset = 0})
 
         ElseIf upperName = "MULTIPLEXER" Then
             ' MULTIPLEXER structure - Standard
             template.TemplateName = "MULTIPLEXER"
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In1", .MemberType = &HCA, .Offset = 0}) ' REAL
-            template.Members.Add(New TemplateMember With {.MemberName = "In2", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In3", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In4", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In5", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In6", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In7", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In8", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Selector", .MemberType = &HC4, .Offset = 0}) ' DINT
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "SelectorInv", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In1", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In2", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In3", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In4", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In5", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In6", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In7", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In8", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Selector", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "SelectorInv", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "FUNCTION_GENERATOR" Then
             ' FUNCTION_GENERATOR - for FBD_FUNCTIONGEN instruction
             template.TemplateName = "FUNCTION_GENERATOR"
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "XY1Size", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "XY2Size", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Select", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "XY1SizeInv", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "XY2SizeInv", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "XisOutofOrder", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "In", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "XY1Size", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "XY2Size", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Select", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Out", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InstructFault", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "XY1SizeInv", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "XY2SizeInv", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "XisOutofOrder", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "REDUNDANT_INPUT" OrElse upperName = "REDUNDANT_OUTPUT" OrElse upperName = "EMERGENCY_STOP" OrElse upperName = "ENABLE_PENDANT" OrElse upperName = "DIVERSE_INPUT" OrElse upperName = "TWO_HAND_RUN_STATION" Then
             ' Safety instructions: packed flags
             template.TemplateName = knownName
             ' Six safety instruction names share this single flag layout. Storing knownName as
             ' the TemplateName is what keeps them distinguishable afterwards.
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ResetType", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ChannelA", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ChannelB", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "CircuitReset", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "FaultReset", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "O1", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "CI", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "CRHO", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "II", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "FP", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ResetType", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ChannelA", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ChannelB", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "CircuitReset", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "FaultReset", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "O1", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "CI", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "CRHO", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "II", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "FP", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "FIVE_POSITION_MODE_SELECTOR" OrElse upperName = "FIVEPOSITIONMODESELECTOR" Then
             ' 5 position mode selector structure - 2 bytes
             template.TemplateName = knownName
             ' Both spellings are accepted, and the name is stored as passed in. Sixteen BOOLs
             ' at one bit each fill the 2 bytes noted above (16 / 8 = 2).
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Input1", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Input2", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Input3", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Input4", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Input5", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "InputStatus", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Lock", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Reset", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "O1", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "O2", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "O3", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "O4", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "O5", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "FP", .MemberType = &HC1, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableIn", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Input1", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Input2", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Input3", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Input4", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Input5", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "InputStatus", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Lock", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Reset", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EnableOut", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "O1", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "O2", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "O3", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "O4", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "O5", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "FP", .MemberType = TYPE_BOOL, .Offset = 0})
 
         ElseIf upperName = "MOTION_INSTRUCTION" Then
             ' MOTION_INSTRUCTION structure
             template.TemplateName = "MOTION_INSTRUCTION"
-            template.Members.Add(New TemplateMember With {.MemberName = "Flags", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ER", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "IP", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "AC", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "PC", .MemberType = &HC1, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ExtendedError", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ServoFault", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "StartSpeed", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "TargetPosition", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ActualPosition", .MemberType = &HCA, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "Segment", .MemberType = &HC4, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Flags", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ER", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "IP", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "AC", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "PC", .MemberType = TYPE_BOOL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Status", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ExtendedError", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ServoFault", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "StartSpeed", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "TargetPosition", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ActualPosition", .MemberType = TYPE_REAL, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "Segment", .MemberType = TYPE_DINT, .Offset = 0})
 
 
         ElseIf upperName = "STRING" Then
@@ -344,9 +342,9 @@ Public Module BuiltInTemplates
             template.TemplateName = "STRING"
             ' LEN occupies offsets 0 to 3, so DATA starts at 4, and its last element is at
             ' offset 4 + 82 - 1 = 85.
-            template.Members.Add(New TemplateMember With {.MemberName = "LEN", .MemberType = &HC4, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "LEN", .MemberType = TYPE_DINT, .Offset = 0})
             ' DATA is a SINT array of 82 elements starting at offset 4
-            template.Members.Add(New TemplateMember With {.MemberName = "DATA", .MemberType = &HC2, .Offset = 4, .ArrayDimension1 = 82})
+            template.Members.Add(New TemplateMember With {.MemberName = "DATA", .MemberType = TYPE_SINT, .Offset = 4, .ArrayDimension1 = 82})
 
         ElseIf structSize = 12 AndAlso (memberCount = 6) AndAlso upperName = "" Then
             ' No name, but dimensions suggest TIMER. Clone TIMER layout
@@ -354,12 +352,12 @@ Public Module BuiltInTemplates
             ' Only a null or empty knownName reaches this branch. A non-empty name that
             ' matched nothing above returns Nothing whatever its size. A count of six matches
             ' the six entries below: CTL, PRE, ACC, EN, TT and DN.
-            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = &HD3, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = &HC4, .Offset = 4})
-            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "TT", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = TYPE_DWORD, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = TYPE_DINT, .Offset = 4})
+            template.Members.Add(New TemplateMember With {.MemberName = "EN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "TT", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 8})
 
         ElseIf structSize = 12 AndAlso (memberCount = 7 OrElse memberCount = 8) AndAlso upperName = "" Then
             ' No name, but dimensions suggest COUNTER. Clone COUNTER layout
@@ -367,14 +365,14 @@ Public Module BuiltInTemplates
             ' Size 12 with 7 or 8 members is read as COUNTER. Size 12 with any count other
             ' than 6, 7 or 8 falls through to Nothing. The layout added here has eight
             ' entries.
-            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = &HD3, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = &HC4, .Offset = 4})
-            template.Members.Add(New TemplateMember With {.MemberName = "CU", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "CD", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "OV", .MemberType = &HC1, .Offset = 8})
-            template.Members.Add(New TemplateMember With {.MemberName = "UN", .MemberType = &HC1, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CTL", .MemberType = TYPE_DWORD, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "PRE", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "ACC", .MemberType = TYPE_DINT, .Offset = 4})
+            template.Members.Add(New TemplateMember With {.MemberName = "CU", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "CD", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "DN", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "OV", .MemberType = TYPE_BOOL, .Offset = 8})
+            template.Members.Add(New TemplateMember With {.MemberName = "UN", .MemberType = TYPE_BOOL, .Offset = 8})
 
         ElseIf (structSize = 84 OrElse structSize = 88) AndAlso upperName = "" Then
             ' No name, but size matches STRING. Clone STRING layout
@@ -382,8 +380,8 @@ Public Module BuiltInTemplates
             ' LEN takes 4 bytes and DATA 82, so the data is 4 + 82 = 86 bytes; 88 is 86
             ' rounded up to a multiple of 4. As with the other size-based branches, this needs
             ' an empty name.
-            template.Members.Add(New TemplateMember With {.MemberName = "LEN", .MemberType = &HC4, .Offset = 0})
-            template.Members.Add(New TemplateMember With {.MemberName = "DATA", .MemberType = &HC2, .Offset = 4, .ArrayDimension1 = 82})
+            template.Members.Add(New TemplateMember With {.MemberName = "LEN", .MemberType = TYPE_DINT, .Offset = 0})
+            template.Members.Add(New TemplateMember With {.MemberName = "DATA", .MemberType = TYPE_SINT, .Offset = 4, .ArrayDimension1 = 82})
 
         Else
             ' Unknown template or raw atomic type without named definition
